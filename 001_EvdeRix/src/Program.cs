@@ -256,8 +256,8 @@ namespace EvdeRix
         private static DialogResult CheckProcess()
         {
             bool internetExplorer = false;
-            Process[] processList = Process.GetProcesses();
-            foreach (Process process in processList)
+            System.Diagnostics.Process[] processList = System.Diagnostics.Process.GetProcesses();
+            foreach (System.Diagnostics.Process process in processList)
             {
                 // ProcessName has no ".exe" extension, and this comparison is case-sensitive.
                 if (process.ProcessName == "devenv")

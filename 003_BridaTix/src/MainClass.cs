@@ -270,8 +270,8 @@ namespace BridaTix
 			catch 
 			{
 				// If reading Windows through the DTE interface throws, it is read again through
-				// the DTEClass cast.
-				EnvDTE.DTEClass dteClass = (EnvDTE.DTEClass)dte;
+				// the same object's _DTE interface.
+				EnvDTE._DTE dteClass = (EnvDTE._DTE)dte;
 				dteWindows = dteClass.Windows;
 			}
 

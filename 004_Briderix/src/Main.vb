@@ -23,7 +23,7 @@ Module Main
     Public Sub Main()
         Try
             'START WITH SOME DEFAULT VALUES...
-            Dim CmdLine As String = Command()
+            Dim CmdLine As String = Interaction.Command()
             Dim Action As String = ""
             Dim Product As String = ""
             Dim InstallDir As String = ""
@@ -58,21 +58,21 @@ Module Main
                         ' The split count of 4 keeps spaces inside the install directory. For
                         ' example, "a INSTALL ZOOM C:\Program Files\X" gives "a", "INSTALL",
                         ' "ZOOM" and "C:\Program Files\X".
-                        Select Case Temp.Split(" ", 3)(1).ToUpper.Trim
+                        Select Case Temp.Split(" ".ToCharArray, 3)(1).ToUpper.Trim
                             ' CLEANUP, INSTALL and LAUNCH need all four parts. When a part is
                             ' missing, the index throws and the Catch clears Action and Product,
                             ' so nothing runs.
-                            Case "CLEANUP" : Action = "CLEANUP" : InstallDir = Temp.Split(" ", 4)(3).Trim
-                            Case "INSTALL" : Action = "INSTALL" : InstallDir = Temp.Split(" ", 4)(3).Trim
+                            Case "CLEANUP" : Action = "CLEANUP" : InstallDir = Temp.Split(" ".ToCharArray, 4)(3).Trim
+                            Case "INSTALL" : Action = "INSTALL" : InstallDir = Temp.Split(" ".ToCharArray, 4)(3).Trim
                             ' UNINSTALL takes no directory. InstallDir stays "" here and later
                             ' becomes "\". The uninstall branches read the directory from the
                             ' registry through GetInstallDir instead.
                             Case "UNINSTALL" : Action = "UNINSTALL"
-                            Case "LAUNCH" : Action = "LAUNCH" : InstallDir = Temp.Split(" ", 4)(3).Trim
+                            Case "LAUNCH" : Action = "LAUNCH" : InstallDir = Temp.Split(" ".ToCharArray, 4)(3).Trim
                         End Select
                         ' An action word that is not listed leaves Action empty but still sets
                         ' Product. The Select below then does nothing.
-                        Product = Temp.Split(" ", 4)(2).ToUpper.Trim
+                        Product = Temp.Split(" ".ToCharArray, 4)(2).ToUpper.Trim
                         ' Every later path is built as InstallDir & "Samples\...", so the trailing
                         ' backslash is required. For example, "C:\X" becomes "C:\X\".
                         If (Not InstallDir.EndsWith("\")) Then InstallDir &= "\"
@@ -368,6 +368,7 @@ Module Main
                         Call DeleteToolBoxTabs("PowerTCP FTP")
                     ElseIf (Product = "SECUREFTP") Then
                         Call IISVirtualDir.RemoveVirtualDirectory("PowerTCP_SecureFTPClient_CSharp")
+                        Call IISVirtualDir.RemoveVirtualDirectory("PowerTCP_SecureFTPClient_VB")
                         Call DeleteToolBoxTabs("PowerTCP Secure FTP")
                     ElseIf (Product = "SNMP") Then
                         Call IISVirtualDir.RemoveVirtualDirectory("PowerSNMP_Manager_VBASP")
@@ -648,81 +649,83 @@ Module Main
     Private Function GetDependentComponents(ByVal Product As String) As String()
         ' ReDim takes the upper bound, not the count. ReDim (5) gives six entries, 0 to 5. A
         ' product that is not listed returns Nothing, and a Nothing product throws on ToUpper.
+        Dim Components() As String = Nothing
         Select Case Product.ToUpper
             Case "ZOOM"
-                ReDim GetDependentComponents(0)
-                GetDependentComponents(0) = "Briderix.PowerWEB.Zoom Trial for ASP.NET"
+                ReDim Components(0)
+                Components(0) = "Briderix.PowerWEB.Zoom Trial for ASP.NET"
             Case "TEXTBOX"
-                ReDim GetDependentComponents(0)
-                GetDependentComponents(0) = "Briderix.PowerWEB.TextBox Trial for ASP.NET"
+                ReDim Components(0)
+                Components(0) = "Briderix.PowerWEB.TextBox Trial for ASP.NET"
             Case "LIVECONTROLS"
-                ReDim GetDependentComponents(0)
-                GetDependentComponents(0) = "Briderix.PowerWEB.LiveControls Trial for ASP.NET"
+                ReDim Components(0)
+                Components(0) = "Briderix.PowerWEB.LiveControls Trial for ASP.NET"
             Case "SNMP"
-                ReDim GetDependentComponents(0)
-                GetDependentComponents(0) = "Briderix.PowerSNMP Trial for .NET"
+                ReDim Components(0)
+                Components(0) = "Briderix.PowerSNMP Trial for .NET"
             Case "EMULATION"
-                ReDim GetDependentComponents(5)
-                GetDependentComponents(0) = "Briderix.PowerTCP.Emulation.Vt Trial for .NET"
-                GetDependentComponents(1) = "Briderix.PowerTCP.Telnet.Telnet Trial for .NET"
-                GetDependentComponents(2) = "Briderix.PowerTCP.Telnet.Rlogin Trial for .NET"
-                GetDependentComponents(3) = "Briderix.PowerTCP.Telnet.Rsh Trial for .NET"
-                GetDependentComponents(4) = "Briderix.PowerTCP.Telnet.Rexec Trial for .NET"
-                GetDependentComponents(5) = "Briderix.PowerTCP.Telnet.TelnetStream Trial for .NET"
+                ReDim Components(5)
+                Components(0) = "Briderix.PowerTCP.Emulation.Vt Trial for .NET"
+                Components(1) = "Briderix.PowerTCP.Telnet.Telnet Trial for .NET"
+                Components(2) = "Briderix.PowerTCP.Telnet.Rlogin Trial for .NET"
+                Components(3) = "Briderix.PowerTCP.Telnet.Rsh Trial for .NET"
+                Components(4) = "Briderix.PowerTCP.Telnet.Rexec Trial for .NET"
+                Components(5) = "Briderix.PowerTCP.Telnet.TelnetStream Trial for .NET"
             Case "ZIP"
-                ReDim GetDependentComponents(0)
-                GetDependentComponents(0) = "Briderix.PowerTCP.Zip.Archive Trial for .NET"
+                ReDim Components(0)
+                Components(0) = "Briderix.PowerTCP.Zip.Archive Trial for .NET"
             Case "FTP"
-                ReDim GetDependentComponents(0)
-                GetDependentComponents(0) = "Briderix.PowerTCP.Ftp.Ftp Trial for .NET"
+                ReDim Components(0)
+                Components(0) = "Briderix.PowerTCP.Ftp.Ftp Trial for .NET"
             Case "SECUREFTP"
-                ReDim GetDependentComponents(0)
-                GetDependentComponents(0) = "Briderix.PowerTCP.SecureFtp.Ftp Trial for .NET"
+                ReDim Components(0)
+                Components(0) = "Briderix.PowerTCP.SecureFtp.Ftp Trial for .NET"
             Case "MAIL"
-                ReDim GetDependentComponents(3)
-                GetDependentComponents(0) = "Briderix.PowerTCP.Mail.Imap Trial for .NET"
-                GetDependentComponents(1) = "Briderix.PowerTCP.Mail.MessageStream Trial for .NET"
-                GetDependentComponents(2) = "Briderix.PowerTCP.Mail.Pop Trial for .NET"
-                GetDependentComponents(3) = "Briderix.PowerTCP.Mail.Smtp Trial for .NET"
+                ReDim Components(3)
+                Components(0) = "Briderix.PowerTCP.Mail.Imap Trial for .NET"
+                Components(1) = "Briderix.PowerTCP.Mail.MessageStream Trial for .NET"
+                Components(2) = "Briderix.PowerTCP.Mail.Pop Trial for .NET"
+                Components(3) = "Briderix.PowerTCP.Mail.Smtp Trial for .NET"
             Case "SECUREMAIL"
-                ReDim GetDependentComponents(3)
-                GetDependentComponents(0) = "Briderix.PowerTCP.SecureMail.Imap Trial for .NET"
-                GetDependentComponents(1) = "Briderix.PowerTCP.SecureMail.MessageStream Trial for .NET"
-                GetDependentComponents(2) = "Briderix.PowerTCP.SecureMail.Pop Trial for .NET"
-                GetDependentComponents(3) = "Briderix.PowerTCP.SecureMail.Smtp Trial for .NET"
+                ReDim Components(3)
+                Components(0) = "Briderix.PowerTCP.SecureMail.Imap Trial for .NET"
+                Components(1) = "Briderix.PowerTCP.SecureMail.MessageStream Trial for .NET"
+                Components(2) = "Briderix.PowerTCP.SecureMail.Pop Trial for .NET"
+                Components(3) = "Briderix.PowerTCP.SecureMail.Smtp Trial for .NET"
             Case "TELNET"
-                ReDim GetDependentComponents(4)
-                GetDependentComponents(0) = "Briderix.PowerTCP.Telnet.Telnet Trial for .NET"
-                GetDependentComponents(1) = "Briderix.PowerTCP.Telnet.Rlogin Trial for .NET"
-                GetDependentComponents(2) = "Briderix.PowerTCP.Telnet.Rsh Trial for .NET"
-                GetDependentComponents(3) = "Briderix.PowerTCP.Telnet.Rexec Trial for .NET"
-                GetDependentComponents(4) = "Briderix.PowerTCP.Telnet.TelnetStream Trial for .NET"
+                ReDim Components(4)
+                Components(0) = "Briderix.PowerTCP.Telnet.Telnet Trial for .NET"
+                Components(1) = "Briderix.PowerTCP.Telnet.Rlogin Trial for .NET"
+                Components(2) = "Briderix.PowerTCP.Telnet.Rsh Trial for .NET"
+                Components(3) = "Briderix.PowerTCP.Telnet.Rexec Trial for .NET"
+                Components(4) = "Briderix.PowerTCP.Telnet.TelnetStream Trial for .NET"
             Case "SECURETELNET"
-                ReDim GetDependentComponents(4)
-                GetDependentComponents(0) = "Briderix.PowerTCP.SecureTelnet.Telnet Trial for .NET"
-                GetDependentComponents(1) = "Briderix.PowerTCP.SecureTelnet.Rlogin Trial for .NET"
-                GetDependentComponents(2) = "Briderix.PowerTCP.SecureTelnet.Rsh Trial for .NET"
-                GetDependentComponents(3) = "Briderix.PowerTCP.SecureTelnet.Rexec Trial for .NET"
-                GetDependentComponents(4) = "Briderix.PowerTCP.SecureTelnet.TelnetStream Trial for .NET"
+                ReDim Components(4)
+                Components(0) = "Briderix.PowerTCP.SecureTelnet.Telnet Trial for .NET"
+                Components(1) = "Briderix.PowerTCP.SecureTelnet.Rlogin Trial for .NET"
+                Components(2) = "Briderix.PowerTCP.SecureTelnet.Rsh Trial for .NET"
+                Components(3) = "Briderix.PowerTCP.SecureTelnet.Rexec Trial for .NET"
+                Components(4) = "Briderix.PowerTCP.SecureTelnet.TelnetStream Trial for .NET"
             Case "SOCKETS"
-                ReDim GetDependentComponents(5)
-                GetDependentComponents(0) = "Briderix.PowerTCP.Sockets.Dns Trial for .NET"
-                GetDependentComponents(1) = "Briderix.PowerTCP.Sockets.Ping Trial for .NET"
-                GetDependentComponents(2) = "Briderix.PowerTCP.Sockets.Server Trial for .NET"
-                GetDependentComponents(3) = "Briderix.PowerTCP.Sockets.Tcp Trial for .NET"
-                GetDependentComponents(4) = "Briderix.PowerTCP.Sockets.Trace Trial for .NET"
-                GetDependentComponents(5) = "Briderix.PowerTCP.Sockets.Udp Trial for .NET"
+                ReDim Components(5)
+                Components(0) = "Briderix.PowerTCP.Sockets.Dns Trial for .NET"
+                Components(1) = "Briderix.PowerTCP.Sockets.Ping Trial for .NET"
+                Components(2) = "Briderix.PowerTCP.Sockets.Server Trial for .NET"
+                Components(3) = "Briderix.PowerTCP.Sockets.Tcp Trial for .NET"
+                Components(4) = "Briderix.PowerTCP.Sockets.Trace Trial for .NET"
+                Components(5) = "Briderix.PowerTCP.Sockets.Udp Trial for .NET"
             Case "SSLSOCKETS"
-                ReDim GetDependentComponents(7)
-                GetDependentComponents(0) = "Briderix.PowerTCP.SslSockets.Dns Trial for .NET"
-                GetDependentComponents(1) = "Briderix.PowerTCP.SslSockets.Ping Trial for .NET"
-                GetDependentComponents(2) = "Briderix.PowerTCP.SslSockets.Server Trial for .NET"
-                GetDependentComponents(3) = "Briderix.PowerTCP.SslSockets.Tcp Trial for .NET"
-                GetDependentComponents(4) = "Briderix.PowerTCP.SslSockets.Trace Trial for .NET"
-                GetDependentComponents(5) = "Briderix.PowerTCP.SslSockets.Udp Trial for .NET"
-                GetDependentComponents(6) = "Briderix.PowerTCP.SslSockets.SslStream Trial for .NET"
-                GetDependentComponents(7) = "Briderix.PowerTCP.SslSockets.SymmetricCryptoStream Trial for .NET"
+                ReDim Components(7)
+                Components(0) = "Briderix.PowerTCP.SslSockets.Dns Trial for .NET"
+                Components(1) = "Briderix.PowerTCP.SslSockets.Ping Trial for .NET"
+                Components(2) = "Briderix.PowerTCP.SslSockets.Server Trial for .NET"
+                Components(3) = "Briderix.PowerTCP.SslSockets.Tcp Trial for .NET"
+                Components(4) = "Briderix.PowerTCP.SslSockets.Trace Trial for .NET"
+                Components(5) = "Briderix.PowerTCP.SslSockets.Udp Trial for .NET"
+                Components(6) = "Briderix.PowerTCP.SslSockets.SslStream Trial for .NET"
+                Components(7) = "Briderix.PowerTCP.SslSockets.SymmetricCryptoStream Trial for .NET"
         End Select
+        Return Components
     End Function
 
 
@@ -887,10 +890,10 @@ Module Main
         Dim toolWindows As EnvDTE.Windows
         Try
             ' If reading Windows through the DTE interface fails, the same object is read through
-            ' DTEClass instead.
+            ' its _DTE interface instead.
             toolWindows = visualStudio.Windows
         Catch ex As Exception
-            toolWindows = CType(visualStudio, DTEClass).Windows
+            toolWindows = CType(visualStudio, _DTE).Windows
         End Try
         ' The window found under this key must expose ToolBoxTabs on its Object. Otherwise the
         ' late-bound access throws to the caller.
