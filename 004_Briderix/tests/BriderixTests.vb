@@ -3,7 +3,11 @@ Public Class BriderixTests
     Private Const License As String = "Software\Briderix\PowerTCP\License"
     Private Const ZoomTrial As String = "Briderix.PowerWEB.Zoom Trial for ASP.NET"
     Private ReadOnly ZoomSamples() As String = {"ZoomConfigurator", "ZoomPointsOfInterest", "ZoomShop"}
-    Private ReadOnly ZoomTargets() As String = {"VS2002\VB", "VS2005\VB", "VS2005\CSharp"}
+
+    ''' <summary>The folders that INSTALL ZOOM fills from each sample's VS2002\CSharp folder.</summary>
+    Private Function ZoomCopies() As IEnumerable(Of String)
+        Return From sample In ZoomSamples From target In {"VS2002\VB", "VS2005\VB", "VS2005\CSharp"} Select "demo\Samples\" & sample & "\" & target
+    End Function
 
     Private Sub MakeZoomFiles(ByVal sandbox As MonoSandbox)
         For Each sample As String In ZoomSamples
@@ -42,11 +46,9 @@ Public Class BriderixTests
             MakeZoomFiles(sandbox)
             sandbox.MakeFile("demo\Samples\ZoomShop\VS2005\VB\style\site.css", "mine")
             sandbox.Run("Briderix.exe", "/a", "INSTALL", "ZOOM", sandbox.Windows("demo"))
-            For Each sample As String In ZoomSamples
-                For Each target As String In ZoomTargets
-                    Assert.True(sandbox.Exists("demo\Samples\" & sample & "\" & target & "\images\sub\map.gif"))
-                    Assert.True(sandbox.Exists("demo\Samples\" & sample & "\" & target & "\style\site.css"))
-                Next
+            For Each folder As String In ZoomCopies()
+                Assert.True(sandbox.Exists(folder & "\images\sub\map.gif"))
+                Assert.True(sandbox.Exists(folder & "\style\site.css"))
             Next
             Assert.Equal("mine", File.ReadAllText(sandbox.Local("demo\Samples\ZoomShop\VS2005\VB\style\site.css")))
             Assert.False(sandbox.Exists("demo\Bin\Banner.bmp"))
@@ -95,11 +97,11 @@ Public Class BriderixTests
             File.SetAttributes(sandbox.Local("demo\Samples\ZoomShop\VS2005\VB\images\sub\map.gif"), FileAttributes.ReadOnly)
             sandbox.SetRegistryValue(True, AssemblyFolders & "Briderix.PowerWEB.Zoom", "", sandbox.Windows("demo\Bin"))
             sandbox.Run("Briderix.exe", "/a", "UNINSTALL", "ZOOM")
+            For Each folder As String In ZoomCopies()
+                Assert.False(sandbox.Exists(folder & "\images"))
+                Assert.False(sandbox.Exists(folder & "\style"))
+            Next
             For Each sample As String In ZoomSamples
-                For Each target As String In ZoomTargets
-                    Assert.False(sandbox.Exists("demo\Samples\" & sample & "\" & target & "\images"))
-                    Assert.False(sandbox.Exists("demo\Samples\" & sample & "\" & target & "\style"))
-                Next
                 Assert.True(sandbox.Exists("demo\Samples\" & sample & "\VS2002\CSharp\images\sub\map.gif"))
             Next
         End Using
