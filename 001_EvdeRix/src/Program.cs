@@ -146,7 +146,7 @@ namespace EvdeRix
             string solutionName = Path.GetFileNameWithoutExtension(Path.GetTempFileName());
             // GetTempPath ends with a separator, so plain concatenation works. For example, a temp
             // file "tmp1A.tmp" gives a folder such as "%TEMP%\tmp1A". GetTempFileName also creates
-            // that empty .tmp file on disk.
+            // that empty .tmp file on disk, beside the folder.
             string solutionPath = String.Format("{0}{1}", Path.GetTempPath(), solutionName);
 
             Solution2 sol = dte.Solution as Solution2;
@@ -166,8 +166,10 @@ namespace EvdeRix
             // itself.
             tab.ToolBoxItems.Add("MyUserControl", assemblyPath, vsToolBoxItemFormat.vsToolBoxItemFormatDotNETComponent);
 
-            // Close temporary solution ...
+            // Close temporary solution, then delete it and its temp file ...
             dte.Solution.Close(false);
+            Directory.Delete(solutionPath, true);
+            File.Delete(solutionPath + ".tmp");
 
             // Release objects ...
             System.Runtime.InteropServices.Marshal.ReleaseComObject(dte);
@@ -295,7 +297,7 @@ namespace EvdeRix
             try
             {
                 // The array is sized for every key, but i advances only for keys present under
-                // AssemblyFolders. Entries after the found ones stay null.
+                // AssemblyFolders that name a folder. It is then cut to the found ones.
                 assemblyPaths = new string[keys.Count];
                 int i = 0;
                 int found = 0;
@@ -303,7 +305,7 @@ namespace EvdeRix
                 foreach (string briderixKey in keys)
                 {
                     RegistryKey assemblyFolder = Registry.LocalMachine.OpenSubKey(AssemblyFoldersKey + @"\" + briderixKey);
-                    if (assemblyFolder != null)
+                    if (assemblyFolder != null && assemblyFolder.GetValue("") != null)
                     {
                         // This component's DLL name differs from its key ("...Emulation" becomes
                         // "...Emulation.Vt.dll"). Every other key maps to "<key>.dll" in the
@@ -315,12 +317,15 @@ namespace EvdeRix
 
                         found++;
                     }
+                    if (assemblyFolder != null)
+                        assemblyFolder.Close();
                 }
 
                 // Keys were requested but none is installed, so this is treated the same as no
                 // keys.
                 if (found == 0)
                     return null;
+                Array.Resize(ref assemblyPaths, found);
             }
             catch (Exception exc)
             {
@@ -352,6 +357,7 @@ namespace EvdeRix
                         return null;
 
                     string[] subKeys = registryKey.GetSubKeyNames();
+                    registryKey.Close();
 
                     foreach (string key in subKeys)
                     {

@@ -44,6 +44,8 @@ public class EvdeRixTests
         using (var sandbox = new MonoSandbox())
         {
             Assert.Contains("No Briderix DLLs were found. No Toolbox tabs will be added.", sandbox.Run("EvdeRix.exe", "FTP"));
+            sandbox.SetLocalMachineValue(AssemblyFolders + "Briderix.PowerTCP.Ftp", "Note", "no folder");
+            Assert.Equal("No Briderix DLLs were found. No Toolbox tabs will be added.\n", sandbox.Run("EvdeRix.exe", "FTP"));
             Assert.Equal("", sandbox.Run("EvdeRix.exe"));
             Assert.Equal("", sandbox.Run("EvdeRix.exe", "/u", "FTP", "ZIP"));
         }

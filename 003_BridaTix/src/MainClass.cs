@@ -126,14 +126,14 @@ namespace BridaTix
 
 			try 
 			{
-				// The array is sized for every key. It is filled from the front, and only keys
-				// that open in the registry get a slot.
+				// The array is sized for every key. It is filled from the front, only keys that
+				// open in the registry and name a folder get a slot, and it is cut to those.
 				assemblyPaths = new string[briderixKeys.Count];
 				int i = 0, j = 0;
 				foreach(string briderixKey in briderixKeys) 
 				{
 					RegistryKey assemblyFolders = Registry.LocalMachine.OpenSubKey(AssemblyFoldersKey + @"\" + briderixKey);
-					if(assemblyFolders != null)
+					if(assemblyFolders != null && assemblyFolders.GetValue("") != null)
 					{
 						if(briderixKey.ToUpper() == "BRIDERIX.POWERTCP.EMULATION")
 						{
@@ -150,12 +150,15 @@ namespace BridaTix
 						}
 						j++;
 					}
+					if(assemblyFolders != null)
+						assemblyFolders.Close();
 				}
 
 				// Returns null when none of the keys exist, so Main reports that no DLLs were
 				// found.
 				if(j == 0)
 					return null;
+				Array.Resize(ref assemblyPaths, j);
 			}
 			catch(Exception e)
 			{
@@ -186,6 +189,7 @@ namespace BridaTix
 							briderixKeys.Add(subKey);
 						}
 					}
+					assemblyFolders.Close();
 				}
                 else
                 {
@@ -258,7 +262,8 @@ namespace BridaTix
 			else
 				Console.WriteLine("Adding " + tabName + " for .NET to Visual Studio .NET 2003 ... ");
 
-			// Starts an instance of the IDE through COM, using the ProgID passed in from Main.
+			// Starts an instance of the IDE through COM, using the ProgID passed in from Main. It
+			// is quit when this tab is done.
 			object instance = System.Activator.CreateInstance(type,true);
 			EnvDTE.DTE dte = (EnvDTE.DTE)instance;
 
@@ -315,6 +320,10 @@ namespace BridaTix
 				Console.WriteLine("tabName: " + tabName);
 				Console.WriteLine("assemblyPath: " + assemblyPath);
 				Console.WriteLine("dteTypeString: " + dteTypeString);
+			}
+			finally
+			{
+				dte.Quit();
 			}
 		}
 	}

@@ -23,12 +23,13 @@ Module IISVirtualDir
             ' A missing entry leaves MyVirtualDir as Nothing, so Remove throws and is ignored.
             Root.Children.Remove(MyVirtualDir)
             Root.CommitChanges()
-            Root.Close()
 
         Catch
 
             ' This directory is not present on the IIS server
 
+        Finally
+            Root.Close()
         End Try
     End Sub
 
@@ -44,6 +45,7 @@ Module IISVirtualDir
                 If Child.Name = Name Then
                     Return Child
                 End If
+                Child.Close()
 
             Next
 
@@ -71,7 +73,8 @@ Module IISVirtualDir
             Root = New DirectoryEntry("IIS://localhost/W3svc/1/root")
             Root.RefreshCache()
 
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.Message)
             Exit Sub
         End Try
 
@@ -87,7 +90,7 @@ Module IISVirtualDir
             Try
 
                 ' This returns Nothing rather than throwing when no match is found, so the
-                ' property writes below fail and are silently skipped.
+                ' property writes below fail and their error is shown.
                 MyVDir = FindDirectoryEntry(Root, VirtualPath)
 
             Catch ex As Exception
@@ -122,11 +125,13 @@ Module IISVirtualDir
             MyVDir.CommitChanges()
             Root.CommitChanges()
 
-            MyVDir.Close()
+        Catch ex As Exception
+
+            MsgBox(ex.Message)
+
+        Finally
+            If MyVDir IsNot Nothing Then MyVDir.Close()
             Root.Close()
-
-        Catch
-
         End Try
 
     End Sub

@@ -10,27 +10,27 @@ Public Class VersionInfo
         Public Sub New(ByVal DllPath As String, _
         ByVal TempPath As String)
 
-            Dim asm As System.Reflection.Assembly
+            Dim asm As System.Reflection.AssemblyName
             Dim Sa() As String
             Dim LocalPath As String = ""
 
-            If Directory.Exists(Path.GetDirectoryName(TempPath)) = False Then
+            If Directory.Exists(TempPath) = False Then
                 Directory.CreateDirectory(TempPath)
             End If
             TempPath = TempPath & "\" & Path.GetFileName(DllPath)
             TempPath = Briderix.CopyFileUnique(DllPath, TempPath)
 
-            asm = System.Reflection.Assembly.loadfrom(TempPath)
+            asm = System.Reflection.AssemblyName.GetAssemblyName(TempPath)
             m_FullName = asm.FullName
             Sa = asm.FullName.Replace("Version=", Chr(0)).Split(Chr(0))
             Sa = Sa(1).Split(CChar(","))
             m_VersionString = Sa(0)
 
             Sa = m_VersionString.Split(CChar("."))
-            m_Major = Convert.ToInt16(Sa(0))
-            m_Minor = Convert.ToInt16(Sa(1))
-            m_Build = Convert.ToInt16(Sa(2))
-            m_Revision = Convert.ToInt16(Sa(3))
+            m_Major = Convert.ToInt32(Sa(0))
+            m_Minor = Convert.ToInt32(Sa(1))
+            m_Build = Convert.ToInt32(Sa(2))
+            m_Revision = Convert.ToInt32(Sa(3))
 
         End Sub
         Public Overrides Function ToString() As String

@@ -21,6 +21,8 @@ Public Class VersionInfoTests
             Assert.False(newer.IsLessThan(older))
             Assert.False(older.IsEqualTo(newer))
             Assert.True(older.IsEqualTo(older))
+            Dim revised As New Briderix.VersionInfo(MakeAssembly(sandbox, "RevisedSample", "1.2.3.40000"), sandbox.Local("copies"))
+            Assert.True(revised.IsGreaterThan(older))
         End Using
     End Sub
 End Class
