@@ -317,8 +317,7 @@ namespace EvdeRix
 
                         found++;
                     }
-                    if (assemblyFolder != null)
-                        assemblyFolder.Close();
+                    assemblyFolder?.Close();
                 }
 
                 // Keys were requested but none is installed, so this is treated the same as no

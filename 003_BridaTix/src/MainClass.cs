@@ -150,8 +150,7 @@ namespace BridaTix
 						}
 						j++;
 					}
-					if(assemblyFolders != null)
-						assemblyFolders.Close();
+					assemblyFolders?.Close();
 				}
 
 				// Returns null when none of the keys exist, so Main reports that no DLLs were
