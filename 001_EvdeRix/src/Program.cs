@@ -257,19 +257,19 @@ namespace EvdeRix
 
         private static DialogResult CheckProcess()
         {
-            bool internetExplorer = false;
+            bool visualStudioRunning = false;
             System.Diagnostics.Process[] processList = System.Diagnostics.Process.GetProcesses();
             foreach (System.Diagnostics.Process process in processList)
             {
                 // ProcessName has no ".exe" extension, and this comparison is case-sensitive.
                 if (process.ProcessName == "devenv")
                 {
-                    internetExplorer = true;
+                    visualStudioRunning = true;
                     break;
                 }
             }
 
-            if (internetExplorer)
+            if (visualStudioRunning)
             {
                 string message = "Visual Studio is running. Please stop all instances of devenv.exe";
                 string caption = "DEVENV.EXE detected";
