@@ -281,7 +281,7 @@ namespace BridaTix
 
 			try 
 			{
-				EnvDTE.Window toolbox = dteWindows.Item("{B1E99781-AB81-11D0-B683-00AA00A3EE26}");
+				EnvDTE.Window toolbox = dteWindows.Item(EnvDTE.Constants.vsWindowKindToolbox);
 				EnvDTE.ToolBoxTabs tbTabs = ((EnvDTE.ToolBox)toolbox.Object).ToolBoxTabs;
 				int count = tbTabs.Count;
 				// DTE collections are 1-based, so the loop runs from 1 to Count inclusive.

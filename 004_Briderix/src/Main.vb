@@ -882,7 +882,6 @@ Module Main
         objectInstance = Activator.CreateInstance(dteType, True)
         'Attempt to cast to DTE object
         visualStudio = CType(objectInstance, DTE)
-        '{B1E99781-AB81-11D0-B683-00AA00A3EE26}
         Dim ToolBoxWindow As Window
         Dim TabList As ToolBoxTabs
         Dim CurrentTab As ToolBoxTab
@@ -897,7 +896,7 @@ Module Main
         End Try
         ' The window found under this key must expose ToolBoxTabs on its Object. Otherwise the
         ' late-bound access throws to the caller.
-        ToolBoxWindow = toolWindows.Item("{B1E99781-AB81-11D0-B683-00AA00A3EE26}")
+        ToolBoxWindow = toolWindows.Item(EnvDTE.Constants.vsWindowKindToolbox)
         TabList = CType(ToolBoxWindow.Object.ToolBoxTabs, ToolBoxTabs)
         TabCount = TabList.Count
         ' The tab collection is indexed from 1 to Count. The loop exits after the first match, so
