@@ -263,8 +263,7 @@ namespace BridaTix
 
 			// Starts an instance of the IDE through COM, using the ProgID passed in from Main. It
 			// is quit when this tab is done.
-			object instance = System.Activator.CreateInstance(type,true);
-			EnvDTE.DTE dte = (EnvDTE.DTE)instance;
+			EnvDTE.DTE dte = (EnvDTE.DTE)System.Activator.CreateInstance(type,true);
 
 			EnvDTE.Windows dteWindows;
 			try 
@@ -275,8 +274,7 @@ namespace BridaTix
 			{
 				// If reading Windows through the DTE interface throws, it is read again through
 				// the same object's _DTE interface.
-				EnvDTE._DTE dteClass = (EnvDTE._DTE)dte;
-				dteWindows = dteClass.Windows;
+				dteWindows = ((EnvDTE._DTE)dte).Windows;
 			}
 
 			try 
@@ -299,7 +297,7 @@ namespace BridaTix
 				// order.
 				EnvDTE.ToolBoxTab briderixTab = tbTabs.Add(tabName);
 				toolbox.Visible = true;
-				((EnvDTE._DTE)toolbox.DTE).ExecuteCommand("View.PropertiesWindow","");
+				toolbox.DTE.ExecuteCommand("View.PropertiesWindow","");
 				briderixTab.Activate();
 				briderixTab.ToolBoxItems.Item(1).Select();
 

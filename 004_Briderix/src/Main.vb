@@ -875,13 +875,10 @@ Module Main
     Private Sub DeleteToolBoxTab(ByVal TabName As String, ByVal dteTypeString As String)
         Dim visualStudio As DTE
         Dim dteType As Type
-        Dim objectInstance As Object
         'Get type from ProgID
         dteType = Type.GetTypeFromProgID(dteTypeString)
-        'Create object of type from ProgID
-        objectInstance = Activator.CreateInstance(dteType, True)
-        'Attempt to cast to DTE object
-        visualStudio = CType(objectInstance, DTE)
+        'Create object of type from ProgID and cast it to DTE
+        visualStudio = CType(Activator.CreateInstance(dteType, True), DTE)
         Dim ToolBoxWindow As Window
         Dim TabList As ToolBoxTabs
         Dim CurrentTab As ToolBoxTab

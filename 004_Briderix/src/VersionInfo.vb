@@ -12,7 +12,6 @@ Public Class VersionInfo
 
             Dim asm As System.Reflection.AssemblyName
             Dim Sa() As String
-            Dim LocalPath As String = ""
 
             If Directory.Exists(TempPath) = False Then
                 Directory.CreateDirectory(TempPath)
