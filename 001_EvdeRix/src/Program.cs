@@ -261,8 +261,19 @@ namespace EvdeRix
             System.Diagnostics.Process[] processList = System.Diagnostics.Process.GetProcesses();
             foreach (System.Diagnostics.Process process in processList)
             {
-                // ProcessName has no ".exe" extension, and this comparison is case-sensitive.
-                if (process.ProcessName == "devenv")
+                // ProcessName has no ".exe" extension, and this comparison is case-sensitive. A
+                // process that has ended since the listing throws on this read and is passed over.
+                string processName;
+                try
+                {
+                    processName = process.ProcessName;
+                }
+                catch (InvalidOperationException)
+                {
+                    continue;
+                }
+
+                if (processName == "devenv")
                 {
                     visualStudioRunning = true;
                     break;

@@ -54,8 +54,19 @@ namespace BridaTix
 
 			foreach (System.Diagnostics.Process p in System.Diagnostics.Process.GetProcesses()) 
 			{
-				// ProcessName has no ".exe" extension, and this match is exact and case-sensitive.
-				if (p.ProcessName == "devenv")
+				// ProcessName has no ".exe" extension, and this match is exact and case-sensitive. A
+				// process that has ended since the listing throws on this read and is passed over.
+				string processName;
+				try 
+				{
+					processName = p.ProcessName;
+				}
+				catch (InvalidOperationException) 
+				{
+					continue;
+				}
+
+				if (processName == "devenv")
 				{
 					DEVENVFound = true;
 					break;
